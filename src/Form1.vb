@@ -91,6 +91,7 @@ Public Class Form1
         If IsValid Then IsValid = (Val(QuadParts(0)) < 256) And (Val(QuadParts(1)) < 256) And (Val(QuadParts(2)) < 256) And (Val(QuadParts(3)) < 256)
         If IsValid Then IsValid = (Val(QuadParts(0)) > -1) And (Val(QuadParts(1)) > -1) And (Val(QuadParts(2)) > -1) And (Val(QuadParts(3)) > -1)
         If IsValid Then
+            sCurrentIP = TargetIP
             If Connect2Device() Then
                 GetModelInfo()
                 If Not Equals(FileModel, UnitModel) Then
@@ -201,8 +202,8 @@ Public Class Form1
 
     Function FillEthernetList() As String
 
-        Dim BroadCastIP As String = "255.255.255.255"
-        Dim ClientIp As String = "255.255.255.255"    '--- Converstation between app and device
+        Dim BroadCastIP As String = System.Configuration.ConfigurationManager.AppSettings("BroadcastIP")
+        Dim ClientIp As String = BroadCastIP    '--- Converstation between app and device
         Dim sData As String = "REQUEST_ID" & Chr(0)
         Dim sAck As String = "ACK" & Chr(0)
         Dim bAck() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(sAck)
@@ -254,9 +255,9 @@ Public Class Form1
             Try
                 Received = s.Receive(DataBuffer)
             Catch err As SocketException
-                ' 10060 is the Winsock receive timeout, so the loop ends once a full second passes
-                ' with no reply.
-                If err.ErrorCode = 10060 Then Exit While
+                ' 10060 is the Winsock receive timeout and 10035 Mono's, so the loop ends once a full
+                ' second passes with no reply.
+                If err.ErrorCode = 10060 Or err.ErrorCode = 10035 Then Exit While
             End Try
 
             ' Replies are "ip,model,third,name" and end with a nul; missing fields default to

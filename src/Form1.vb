@@ -91,10 +91,13 @@ Public Class Form1
         If IsValid Then IsValid = (Val(QuadParts(0)) < 256) And (Val(QuadParts(1)) < 256) And (Val(QuadParts(2)) < 256) And (Val(QuadParts(3)) < 256)
         If IsValid Then IsValid = (Val(QuadParts(0)) > -1) And (Val(QuadParts(1)) > -1) And (Val(QuadParts(2)) > -1) And (Val(QuadParts(3)) > -1)
         If IsValid Then
+            ' Connect2Device reaches sCurrentIP; the earlier target comes back unless this unit matches.
+            Dim PreviousIP As String = sCurrentIP
             sCurrentIP = TargetIP
             If Connect2Device() Then
                 GetModelInfo()
                 If Not Equals(FileModel, UnitModel) Then
+                    sCurrentIP = PreviousIP
                     MsgBox("The unit specified was found, but the model does not match the firmware in this installer.", vbCritical, "Model Mismatch")
                 Else
                     sCurrentIP = TargetIP
@@ -104,6 +107,7 @@ Public Class Form1
                     bttnUpload.Enabled = True
                 End If
             Else
+                sCurrentIP = PreviousIP
                 MsgBox("Could not locate the unit specified.  Please verify the IP address and re-enter.", vbCritical, "IP Address Not Found")
             End If
         Else

@@ -4,8 +4,8 @@
 Public Class MConnectionDLL
     ' The Handheld stand-in serves a network unit on its own address at EthernetPort and the
     ' USB-attached unit on 127.0.0.1 at USBPort.
-    Public Const EthernetPort As Integer = 10779
-    Public Const USBPort As Integer = 10780
+    Private Const EthernetPort As Integer = 10779
+    Private Const USBPort As Integer = 10780
 
     Private Link As TcpClient
     Private OSLink As TcpClient

@@ -91,13 +91,17 @@ Public Class Form1
         If IsValid Then IsValid = (Val(QuadParts(0)) < 256) And (Val(QuadParts(1)) < 256) And (Val(QuadParts(2)) < 256) And (Val(QuadParts(3)) < 256)
         If IsValid Then IsValid = (Val(QuadParts(0)) > -1) And (Val(QuadParts(1)) > -1) And (Val(QuadParts(2)) > -1) And (Val(QuadParts(3)) > -1)
         If IsValid Then
-            ' Connect2Device reaches sCurrentIP; the earlier target comes back unless this unit matches.
+            ' Connect2Device reaches sCurrentIP over Ethernet, even after a USB find; the earlier
+            ' target and mode come back unless this unit matches.
             Dim PreviousIP As String = sCurrentIP
+            Dim PreviousMode As ConnectionModes = ConnectionMode
             sCurrentIP = TargetIP
+            ConnectionMode = ConnectionModes.ConnectViaEthernet
             If Connect2Device() Then
                 GetModelInfo()
                 If Not Equals(FileModel, UnitModel) Then
                     sCurrentIP = PreviousIP
+                    ConnectionMode = PreviousMode
                     MsgBox("The unit specified was found, but the model does not match the firmware in this installer.", vbCritical, "Model Mismatch")
                 Else
                     sCurrentIP = TargetIP
@@ -108,6 +112,7 @@ Public Class Form1
                 End If
             Else
                 sCurrentIP = PreviousIP
+                ConnectionMode = PreviousMode
                 MsgBox("Could not locate the unit specified.  Please verify the IP address and re-enter.", vbCritical, "IP Address Not Found")
             End If
         Else

@@ -222,4 +222,16 @@ Public Class JobTests
         Assert.StartsWith("Firmware will be uploaded via Ethernet to: MS2721B @ 127.0.0.3" & vbCrLf, Find(Of Label)("lblStatus").Text)
         Assert.True(Find(Of Button)("bttnUpload").Enabled)
     End Sub
+
+    <Fact>
+    Public Sub EnterIPAddressAfterAUSBFindGoesOverEthernet()
+        Play("usb;MS2721B;11;1,2,3,100", "127.0.0.4;MS2024A;3;1,2,3,100")
+        Lay("SH3")
+        Start()
+        Click("bttnEnterIP", "127.0.0.4")
+        Click("bttnUpload")
+        Assert.Equal({"Enter IP Address", "Model Mismatch", "Firmware Upgrade Status"}, Seen)
+        Assert.Equal("os image SH3", File.ReadAllText(Path.Combine(Work, "usb", "vxWorks.bin")))
+        Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(Work, "127.0.0.4")))
+    End Sub
 End Class

@@ -6,10 +6,6 @@ Public Class Form1
     Public Const CMD_GET_MODEL As Integer = 54
     Public Const CMD_GET_BASE_VERSION As Integer = 58
     Public Const CMD_GET_APP_VERSION As Integer = 59
-    ''' <summary>
-    ''' Besides its command use, this value (60) is also the timeout set after a connect and the
-    ''' limit on OS-progress polls that read zero, so changing it changes all three.
-    ''' </summary>
     Public Const CMD_GET_OS_VERSION As Integer = 60
     Public Const CMD_GET_PKG_VERSION As Integer = 61
 
@@ -362,7 +358,7 @@ Public Class Form1
             Dim iStatus As Integer = MyConnection.ConnectTo(TargetIP, ConnectionMode_temp)
 
             If iStatus >= 0 Then
-                MyConnection.SetConnectionTimeOut(CMD_GET_OS_VERSION)
+                MyConnection.SetConnectionTimeOut(60)
                 Connect2Device = TestConnection()
                 Exit Function  '--- Connection sucessfull
             End If
@@ -596,8 +592,8 @@ Public Class Form1
                         If CurrentUpdate <= FileProgress.Maximum Then FileProgress.Value = CurrentUpdate
                         CurrentUpdate = MyConnection.OSLoadProgress
                         If CurrentUpdate = 0 Then iStatus += 1
-                    Loop Until (CurrentUpdate = 100) Or (CurrentUpdate < 0) Or (iStatus >= CMD_GET_OS_VERSION)
-                    If (iStatus >= CMD_GET_OS_VERSION) Or (CurrentUpdate < 0) Then
+                    Loop Until (CurrentUpdate = 100) Or (CurrentUpdate < 0) Or (iStatus >= 60)
+                    If (iStatus >= 60) Or (CurrentUpdate < 0) Then
                         UpdateLabel("Failed to update instrument OS.")
                         Accumulate = "Failed to update instrument OS. (" + Format(CurrentUpdate, "") + ")" + vbCrLf + vbCrLf
                         Accumulate = Accumulate + "Don't panic.  When there is a problem upgrading your unit, the firmware" + vbCrLf

@@ -208,21 +208,19 @@ Public Class Form1
     Function FillEthernetList() As String
 
         Dim BroadCastIP As String = System.Configuration.ConfigurationManager.AppSettings("BroadcastIP")
-        Dim ClientIp As String = BroadCastIP    '--- Converstation between app and device
         Dim sData As String = "REQUEST_ID" & Chr(0)
         Dim sAck As String = "ACK" & Chr(0)
         Dim bAck() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(sAck)
         ' This holds bytes 0 to 100, so 101 bytes; longer replies are cut to that length.
-        Dim DataBuffer(200 \ 2) As Byte
+        Dim DataBuffer(100) As Byte
         Dim portOut As Integer = 10777      '--- Port used by the device
         Dim portIn As Integer = 10778    '--- Port used by the application
-        Dim str As String
-        Dim Accumulator As String = "", BoardID As String, SerialNumber As String, ThirdField As String
+        Dim UnitName As String
+        Dim Accumulator As String = "", UnitIP As String, ReplyModel As String, ThirdField As String
         Dim udpModelRequest As UdpClient
         Dim udp As UdpClient
-        Dim ipepModelRequest As IPEndPoint
         Dim ipepReceiveData As System.Net.IPEndPoint
-        Dim s As Socket
+        Dim ReceiveSocket As Socket
         Dim Received As Integer
 
         Try
@@ -232,22 +230,22 @@ Public Class Form1
             Return ""
         End Try
 
-        s = New Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
+        ReceiveSocket = New Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Dgram, Net.Sockets.ProtocolType.Udp)
 
         ' The reply socket is bound to 10778 before the request is sent, so replies that arrive
         ' quickly are not lost.
-        ipepModelRequest = New IPEndPoint(IPAddress.Parse(IPAddress.Any.ToString), portIn)
-        s.Bind(ipepModelRequest)
-        s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveTimeout, 1000)
+        ipepReceiveData = New IPEndPoint(IPAddress.Any, portIn)
+        ReceiveSocket.Bind(ipepReceiveData)
+        ReceiveSocket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReceiveTimeout, 1000)
 
         Dim bData As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(sData)
         Try
-            udpModelRequest.Connect(ClientIp, portOut)
+            udpModelRequest.Connect(BroadCastIP, portOut)
             udpModelRequest.Send(bData, bData.Length)
         Catch ex As Exception
             udpModelRequest.Close()
-            s.Close()
-            ipepModelRequest = Nothing
+            ReceiveSocket.Close()
+            ipepReceiveData = Nothing
             MsgBox("Failed to initialize network communication." & vbCrLf & ex.Message, MsgBoxStyle.Critical)
             Return ""
         End Try
@@ -258,7 +256,7 @@ Public Class Form1
 
         While Received > 0
             Try
-                Received = s.Receive(DataBuffer)
+                Received = ReceiveSocket.Receive(DataBuffer)
             Catch err As SocketException
                 ' 10060 is the Winsock receive timeout and 10035 Mono's, so the loop ends once a full
                 ' second passes with no reply.
@@ -270,11 +268,11 @@ Public Class Form1
             sData = System.Text.ASCIIEncoding.ASCII.GetString(DataBuffer, 0, Math.Max(0, Math.Min(Received, DataBuffer.Length)))
             If sData.IndexOf(Chr(0)) > -1 Then sData = sData.Substring(0, sData.IndexOf(Chr(0)))
             Dim SplitList() As String = Split(sData, ",")
-            BoardID = SplitList(0)
+            UnitIP = SplitList(0)
             If UBound(SplitList) > 0 Then
-                SerialNumber = SplitList(1)
+                ReplyModel = SplitList(1)
             Else
-                SerialNumber = ""
+                ReplyModel = ""
             End If
             If UBound(SplitList) > 1 Then
                 ThirdField = SplitList(2)
@@ -282,18 +280,18 @@ Public Class Form1
                 ThirdField = ""
             End If
             If UBound(SplitList) > 2 Then
-                str = SplitList(3)
+                UnitName = SplitList(3)
             Else
-                str = "[Unnamed]"
+                UnitName = "[Unnamed]"
             End If
-            Dim IPa As IPAddress = Nothing
-            If IPAddress.TryParse(BoardID, IPa) AndAlso IPa.AddressFamily = AddressFamily.InterNetwork Then
+            Dim UnitAddress As IPAddress = Nothing
+            If IPAddress.TryParse(UnitIP, UnitAddress) AndAlso UnitAddress.AddressFamily = AddressFamily.InterNetwork Then
                 ' Only units whose model matches FileModel are listed, but every reply with an
                 ' IPv4 first field is acknowledged on port 10777.
-                If SerialNumber.Equals(FileModel) Then Accumulator &= str & " (" & SerialNumber & ") @ " & BoardID & vbCrLf
+                If ReplyModel.Equals(FileModel) Then Accumulator &= UnitName & " (" & ReplyModel & ") @ " & UnitIP & vbCrLf
                 udp = New UdpClient
                 Try
-                    udp.Connect(IPa, portOut)
+                    udp.Connect(UnitAddress, portOut)
                     udp.Send(bAck, bAck.Length)
                 Catch ex As SocketException
                 Finally
@@ -302,8 +300,8 @@ Public Class Form1
             End If
         End While
 
-        s.Shutdown(SocketShutdown.Both)
-        s.Close()
+        ReceiveSocket.Shutdown(SocketShutdown.Both)
+        ReceiveSocket.Close()
 
         Return Accumulator
 

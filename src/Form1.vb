@@ -514,9 +514,9 @@ Public Class Form1
             Filename = Dir()
         Loop While Filename > ""
 
-        ' CountDirectories counts files in the whole tree, so 40 files give a maximum of 39; the
+        ' CountFiles counts the files in the whole tree, so 40 files give a maximum of 39; the
         ' floor of 1 keeps the bar valid for an empty tree.
-        Counter = CountDirectories(BasePath_temp) - 1
+        Counter = CountFiles(BasePath_temp) - 1
         If Counter < 1 Then Counter = 1
         FileProgress.Minimum = 0
         FileProgress.Maximum = Counter
@@ -719,17 +719,17 @@ Public Class Form1
     ''' <summary>
     ''' Counts files, not folders, across the whole tree; a missing folder counts as 0.
     ''' </summary>
-    Private Function CountDirectories(ByVal Directory As String) As Integer
+    Private Function CountFiles(ByVal Directory As String) As Integer
         If System.IO.Directory.Exists(Directory) Then
             Dim dirs As System.IO.DirectoryInfo
             Dim ChildDir As System.IO.DirectoryInfo
             dirs = New System.IO.DirectoryInfo(Directory)
-            CountDirectories = (dirs.GetFiles("*.*").Length)
+            CountFiles = (dirs.GetFiles("*.*").Length)
             For Each ChildDir In dirs.GetDirectories()
-                CountDirectories += CountDirectories(ChildDir.FullName)
+                CountFiles += CountFiles(ChildDir.FullName)
             Next
         Else
-            CountDirectories = 0
+            CountFiles = 0
         End If
     End Function
 

@@ -388,11 +388,9 @@ Public Class Form1
             Try
                 Application.DoEvents()
                 If ConnectionMode = ConnectionModes.ConnectViaUSB Then
-                    Dim iReturnValue As Integer
                     ' Over USB the link counts as live only when sending key 127 returns 1; over
                     ' Ethernet CheckConnStatus must return 0. Any exception means not connected.
-                    iReturnValue = MyConnection.SendKey2Unit(127)
-                    TestConnection = (iReturnValue = 1)
+                    TestConnection = (MyConnection.SendKey2Unit(127) = 1)
                     Exit Try
                 Else
                     TestConnection = (MyConnection.CheckConnStatus() = 0)

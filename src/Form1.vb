@@ -329,15 +329,15 @@ Public Class Form1
 
     Public Function Connect2Device() As Boolean
 
-    Dim ConnectionMode_temp As Integer
+    Dim LibraryMode As Integer
     Dim TargetIP As String = "172.26.202.34"
 
     ' The library's ConnectTo takes 1 for USB and 2 for Ethernet; for USB the target address is
     ' ignored.
     If ConnectionMode = ConnectionModes.ConnectViaUSB Then
-            ConnectionMode_temp = 1
+            LibraryMode = 1
         Else
-            ConnectionMode_temp = 2
+            LibraryMode = 2
         If InStr(sCurrentIP, "@") > 0 Then
             TargetIP = Mid(sCurrentIP, InStr(sCurrentIP, "@") + 1)
         Else
@@ -353,7 +353,7 @@ Public Class Form1
             ' raised to 60.
             MyConnection.SetConnectionTimeOut(3)
 
-            Dim iStatus As Integer = MyConnection.ConnectTo(TargetIP, ConnectionMode_temp)
+            Dim iStatus As Integer = MyConnection.ConnectTo(TargetIP, LibraryMode)
 
             If iStatus >= 0 Then
                 MyConnection.SetConnectionTimeOut(60)
@@ -473,18 +473,18 @@ Public Class Form1
 
     Private Sub UploadFirmware()
 
-        Dim BasePath_temp As String, DestPath As String = sCurrentIP
+        Dim BasePath_temp As String, TargetIP As String = sCurrentIP
         Dim iStatus As Integer
-        If InStr(DestPath, "@") > 0 Then
-            DestPath = Mid(sCurrentIP, InStr(sCurrentIP, "@") + 1).Trim
+        If InStr(TargetIP, "@") > 0 Then
+            TargetIP = Mid(sCurrentIP, InStr(sCurrentIP, "@") + 1).Trim
         Else
-            DestPath = (sCurrentIP & "").Trim
+            TargetIP = (sCurrentIP & "").Trim
         End If
-        Dim ConnectionMode_temp As Integer = 0
+        Dim LibraryMode As Integer = 0
         ' Here Ethernet is 0, not the 2 used by Connect2Device; SetOSLoadReady must return this
         ' same value, or the user is asked to put the unit in OS-download mode.
         If ConnectionMode = ConnectionModes.ConnectViaUSB Then
-            ConnectionMode_temp = 1
+            LibraryMode = 1
         End If
 
         BasePath_temp = BasePath & "\" & SHVersion & "\"
@@ -557,8 +557,8 @@ Public Class Form1
             Dim OkToUpdate As Boolean = True
             Dim CurrentUpdate As Single = 0
             UpdateLabel("Uploading OS ... ")
-            iStatus = MyConnection.SetOSLoadReady(ConnectionMode_temp)
-            If iStatus <> ConnectionMode_temp Then
+            iStatus = MyConnection.SetOSLoadReady(LibraryMode)
+            If iStatus <> LibraryMode Then
                 Message = "The instrument must be set properly to receive the new OS files." & vbCrLf
                 Message &= "Please follow these steps to continue." & vbCrLf & vbCrLf
                 Message &= "On the unit:" & vbCrLf
@@ -577,7 +577,7 @@ Public Class Form1
                 ' unit is given three seconds before the load starts.
                 MyConnection.Disconnect()
                 Threading.Thread.Sleep(3000)
-                iStatus = MyConnection.LoadOS(BasePath_temp & Filename, DestPath)
+                iStatus = MyConnection.LoadOS(BasePath_temp & Filename, TargetIP)
                 If iStatus = 0 Then
                     Do
                         Threading.Thread.Sleep(1000)
